@@ -2,6 +2,11 @@ Partial Public Class LineWork
 
     Public Property MaxClmnWdth As Single
     Public Property MinWallWdth As Single
+    Public Property MaxWallWdth As Single
+    Public Property MainScale As Double
+    Public Property KabeYuka As Boolean
+    Public Property Ireko As Boolean
+    Public Property ChoiceRoom As String = ""
 
     ''' <summary>
     ''' Links the lines into a chain of joint points starting at stPreLine. Index 0 is stPreLine's

@@ -33,7 +33,7 @@ Partial Class 追加入力
         ' Button3
         ' 
         Button3.BackColor = SystemColors.ButtonFace
-        Button3.Location = New Point(32, 118)
+        Button3.Location = New System.Drawing.Point(32, 118)
         Button3.Margin = New Padding(4, 3, 4, 3)
         Button3.Name = "Button3"
         Button3.Size = New Size(134, 28)
@@ -44,7 +44,7 @@ Partial Class 追加入力
         ' 詳細
         ' 
         詳細.BackColor = SystemColors.ButtonHighlight
-        詳細.Location = New Point(32, 166)
+        詳細.Location = New System.Drawing.Point(32, 166)
         詳細.Margin = New Padding(4, 3, 4, 3)
         詳細.Name = "詳細"
         詳細.Size = New Size(134, 28)
@@ -55,7 +55,7 @@ Partial Class 追加入力
         ' Label5
         ' 
         Label5.AutoSize = True
-        Label5.Location = New Point(32, 82)
+        Label5.Location = New System.Drawing.Point(32, 82)
         Label5.Margin = New Padding(4, 0, 4, 0)
         Label5.Name = "Label5"
         Label5.Size = New Size(91, 15)
@@ -64,7 +64,7 @@ Partial Class 追加入力
         ' 
         ' TextBox2
         ' 
-        TextBox2.Location = New Point(118, 79)
+        TextBox2.Location = New System.Drawing.Point(118, 79)
         TextBox2.Margin = New Padding(4, 3, 4, 3)
         TextBox2.Name = "TextBox2"
         TextBox2.Size = New Size(42, 22)
@@ -74,7 +74,7 @@ Partial Class 追加入力
         ' Label2
         ' 
         Label2.AutoSize = True
-        Label2.Location = New Point(19, 45)
+        Label2.Location = New System.Drawing.Point(19, 45)
         Label2.Margin = New Padding(4, 0, 4, 0)
         Label2.Name = "Label2"
         Label2.Size = New Size(175, 15)
@@ -84,7 +84,7 @@ Partial Class 追加入力
         ' Label1
         ' 
         Label1.AutoSize = True
-        Label1.Location = New Point(19, 25)
+        Label1.Location = New System.Drawing.Point(19, 25)
         Label1.Margin = New Padding(4, 0, 4, 0)
         Label1.Name = "Label1"
         Label1.Size = New Size(174, 15)

@@ -8,13 +8,18 @@ Public Class 追加入力
     ''' Click handler of the button captioned "O K".
     ''' </summary>
     Private Sub 詳細_Click(sender As Object, e As EventArgs) Handles 詳細.Click
-
+        Dim lc As Integer
+        '整数が入っていれば壁の線色として渡す。空欄や数字以外なら開いたまま
+        If Integer.TryParse(TextBox2.Text, lc) Then
+            Hairetsu.iCngLnClr = lc
+            DialogResult = DialogResult.OK
+        End If
     End Sub
 
     ''' <summary>
     ''' Click handler of the button captioned キャンセル.
     ''' </summary>
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
-
+        DialogResult = DialogResult.Cancel
     End Sub
 End Class
