@@ -114,26 +114,15 @@ Public Class Calculation2D
 
     '線分が真に交差する（端点での接触・重なりは含まない）
     Public Function JdgLineIntSec(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal x3 As Double, ByVal y3 As Double, ByVal x4 As Double, ByVal y4 As Double) As Boolean
-        Dim d1, d2, d3, d4 As Double
-        d1 = Side(x1, y1, x2, y2, x3, y3)
-        d2 = Side(x1, y1, x2, y2, x4, y4)
-        d3 = Side(x3, y3, x4, y4, x1, y1)
-        d4 = Side(x3, y3, x4, y4, x2, y2)
-        JdgLineIntSec = d1 * d2 < 0 And d3 * d4 < 0
+        Dim p() As Double = SideProducts(x1, y1, x2, y2, x3, y3, x4, y4)
+        JdgLineIntSec = p(0) < 0 And p(1) < 0
     End Function
 
     '線分が交わる（端点での接触・重なりを含む）
     Public Function JdgLineIntSec2(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal x3 As Double, ByVal y3 As Double, ByVal x4 As Double, ByVal y4 As Double) As Boolean
-        Dim d1, d2, d3, d4 As Double
-        d1 = Side(x1, y1, x2, y2, x3, y3)
-        d2 = Side(x1, y1, x2, y2, x4, y4)
-        d3 = Side(x3, y3, x4, y4, x1, y1)
-        d4 = Side(x3, y3, x4, y4, x2, y2)
-        If d1 = 0 And d2 = 0 Then
-            JdgLineIntSec2 = Overlap(x1, y1, x2, y2, x3, y3, x4, y4, EPS)
-        Else
-            JdgLineIntSec2 = d1 * d2 <= 0 And d3 * d4 <= 0
-        End If
+        If Side(x1, y1, x2, y2, x3, y3) = 0 And Side(x1, y1, x2, y2, x4, y4) = 0 Then Return Overlap(x1, y1, x2, y2, x3, y3, x4, y4, EPS)
+        Dim p() As Double = SideProducts(x1, y1, x2, y2, x3, y3, x4, y4)
+        JdgLineIntSec2 = p(0) <= 0 And p(1) <= 0
     End Function
 
     'ハッチ線と輪郭の辺：辺の両端が線の両側に分かれるときだけ数える（頂点を二重に数えない）
@@ -151,9 +140,9 @@ Public Class Calculation2D
         JdgLineIncruding2 = OnOneLine(x1, y1, x2, y2, x3, y3, x4, y4, 0.01) AndAlso Overlap(x1, y1, x2, y2, x3, y3, x4, y4, 0.01)
     End Function
 
-    '判定を甘くしたもの
+    '判定を甘くしたもの（JdgLineIncruding2 と同じ許容差）
     Public Function JdgLineIncrudingN(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal x3 As Double, ByVal y3 As Double, ByVal x4 As Double, ByVal y4 As Double) As Boolean
-        JdgLineIncrudingN = OnOneLine(x1, y1, x2, y2, x3, y3, x4, y4, 0.01) AndAlso Overlap(x1, y1, x2, y2, x3, y3, x4, y4, 0.01)
+        JdgLineIncrudingN = JdgLineIncruding2(x1, y1, x2, y2, x3, y3, x4, y4)
     End Function
 
     '線分 B (b1→b2) を b2 の先へ延ばした直線が線分 A に届くか
@@ -230,6 +219,11 @@ Public Class Calculation2D
         If lng = 0.0# Then Return 0.0#
         Side = ((x2 - x1) * (py - y1) - (y2 - y1) * (px - x1)) / lng
         If Math.Abs(Side) <= EPS Then Side = 0.0#
+    End Function
+
+    '{線分2の両端の Side の積, 線分1の両端の Side の積}。負なら互いに相手の直線をまたぐ
+    Private Function SideProducts(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal x3 As Double, ByVal y3 As Double, ByVal x4 As Double, ByVal y4 As Double) As Double()
+        SideProducts = New Double() {Side(x1, y1, x2, y2, x3, y3) * Side(x1, y1, x2, y2, x4, y4), Side(x3, y3, x4, y4, x1, y1) * Side(x3, y3, x4, y4, x2, y2)}
     End Function
 
     '単位ベクトルの外積の大きさ（|sinθ|）。長さ 0 は 1 を返して平行としない

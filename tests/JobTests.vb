@@ -142,4 +142,35 @@ Public Class JobTests
             Assert.Equal(DialogResult.Cancel, dlg.DialogResult)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WallColourNotAmongTheLinesFindsNoRegionUntilTheDialogsColour()
+        Program.ReadTemp(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "plan.txt"))
+        Dim lw As New LineWork With {.MaxWallWdth = 300, .MinWallWdth = 50, .MaxClmnWdth = 600, .KabeYuka = True}
+        Dim n As Integer
+        lw.ParaLineMake(5, False, 3, 1, n)
+        Assert.Equal(0, n)
+        Hairetsu.iCngLnClr = 2
+        lw.ParaLineMake(0, False, 3, 1, n)
+        Assert.Equal(3, n)      '外周と部屋 2 つ
+    End Sub
+
+    <Fact>
+    Public Sub SansyaMainSplitsAConcavePolygonWithoutLeavingIt()
+        ' L 字形の凹んだ角 (1500,1500) のまわりの切り欠きに三角形が出ない
+        Dim xy = {0.5, 0.5, 2.5, 0.5, 2.5, 1.5, 1.5, 1.5, 1.5, 2.5, 0.5, 2.5}
+        Dim poly(5) As Hairetsu.POINT
+        For i = 0 To 5
+            poly(i).ptX = xy(i * 2) * 1000 : poly(i).ptY = xy(i * 2 + 1) * 1000
+        Next
+        Dim ok, ng As Integer
+        ModelWork.SansyaMain(poly, ok, ng, 0)
+        Assert.Equal(1, ok)
+        Assert.Equal(4, Hairetsu.stTriAngle.Length)
+        For Each tri In Hairetsu.stTriAngle
+            Dim cx = (tri.TopPnt.ptX + tri.BasePntA.ptX + tri.BasePntB.ptX) / 3
+            Dim cy = (tri.TopPnt.ptY + tri.BasePntA.ptY + tri.BasePntB.ptY) / 3
+            Assert.False(cx > 1500 And cy > 1500)
+        Next
+    End Sub
 End Class
