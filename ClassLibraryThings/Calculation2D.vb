@@ -20,7 +20,7 @@ Public Class Calculation2D
     Public Shared BoundY1() As Double
     Public Shared BoundX2() As Double
     Public Shared BoundY2() As Double
-    'ChckLine の前に呼び出し側が設定する後退距離
+    'ChckLine の前に呼び出し側が設定する後退距離（ChckLine は向きを面積の符号で決めるので読まない）
     Public Shared LengthDft As Double
 
     Const EPS As Double = 0.000001      '厳密な判定
