@@ -2042,8 +2042,10 @@ Partial Public Class LineWork
                                                         Else
                                                             ReDim bestRoute(0)
                                                         End If
-                                                        direction = 2 : startPt.ptX = entLine.EnPoint.ptX : startPt.ptY = entLine.EnPoint.ptY
-                                                        direction = 1 : direction = 2
+                                                        ' The same walk the other way round the corridor path; the shorter route is kept.
+                                                        direction = 2 : startPt.ptX = entLine.StPoint.ptX : startPt.ptY = entLine.StPoint.ptY
+                                                        Call RoukaOfstMake(startIdx, lastOfst, direction, startPt, ofstWork, entLines2, entLines, kaidanIdx, route, routeLen)
+                                                        If routeLen < bestLen Then bestLen = routeLen : bestRoute = route
                                                         ' hokouCnt is stepped back again so that stHokou row
                                                         ' hokouCnt matches the stHokouEach row just
                                                         ' finished. It is advanced once more after the copy,

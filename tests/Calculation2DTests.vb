@@ -75,4 +75,14 @@ Public Class Calculation2DTests
         Assert.Equal(3 * Math.PI / 2, cal.SegAngle(0, 0, 1, 0, 0, 0, 0, 1), 9)
         Assert.Equal(0.0, cal.SegAngle(0, 0, 1, 0, 5, 5, 9, 5), 9)
     End Sub
+
+    <Fact>
+    Public Sub OffsetCornersJoinOnTheInfiniteLinesOnlyPastTheEnd()
+        ' 後退線の角の接続：B の終点の先の延長が A に届くときだけ True、交点は延長線の上
+        Assert.True(cal.JdgLineExtendEnd(0, 0, 10, 0, 5, 10, 5, 5))
+        Assert.False(cal.JdgLineExtendEnd(0, 0, 10, 0, 5, 5, 5, 10))
+        Assert.False(cal.JdgLineExtendEnd(0, 0, 10, 0, 0, 5, 10, 5))     '平行
+        Assert.Equal({5.0, 0.0}, cal.LineIntSec(0, 0, 10, 0, 5, 10, 5, 5))
+        Assert.Equal({10.0, 0.0}, cal.LineIntSecL(0, 0, 10, 0, 0, 5, 10, 5))   '平行なら一本目の終点
+    End Sub
 End Class

@@ -70,10 +70,10 @@ Public Class JobTests
 
     <Fact>
     Public Sub RouteRunsFromEachRoomThroughItsDoorToTheStair()
-        'route.txt：洋室1 x 1150-4500・洋室2 x 4650-7850（y 2500-6000）、扉は y 2350-2500 の壁の
-        'x 2000-2800・5500-6300、階段の出入口 x 8600-9400、廊下 y 1150-2350
-        Dim rooms = New Double(,) {{1150, 2500, 4500, 6000}, {4650, 2500, 7850, 6000}}
-        Dim doors = {2000.0, 2800.0, 5500.0, 6300.0}
+        'route.txt：洋室1 x 1150-4500・階段 x 4650-6650・洋室2 x 6800-10000（y 2500-6000）、出入口は
+        'y 2350-2500 の壁の x 2000-2800・5250-6050・8000-8800、廊下 y 1150-2350
+        Dim rooms = New Double(,) {{1150, 2500, 4500, 6000}, {6800, 2500, 10000, 6000}}
+        Dim doors = {2000.0, 2800.0, 8000.0, 8800.0}
         Dim recs = RunJob("route.txt", "route")
         Dim routes As New List(Of List(Of Double()))
         Dim texts As New List(Of String)
@@ -95,7 +95,9 @@ Public Class JobTests
                                            s(0) > doors(r * 2) And s(0) < doors(r * 2 + 1) And s(0) = s(2))
             Dim last = segs.Last()
             Assert.Equal(2500.0, last(3))
-            Assert.InRange(last(2), 8600.0, 9400.0)
+            Assert.InRange(last(2), 5250.0, 6050.0)
+            ' 階段は部屋と同じ側に開くので、近い方の向きに歩けば廊下の向こう側へは回らない
+            Assert.All(segs, Sub(s) Assert.True(s(1) > 2000 And s(3) > 2000))
             Dim lng = segs.Sum(Function(s) Math.Sqrt((s(2) - s(0)) ^ 2 + (s(3) - s(1)) ^ 2)) / 1000
             Assert.Equal("ch " & segs(0)(0).ToString(Inv) & " " & segs(0)(1).ToString(Inv) & " 1 0 ""歩行距離 " & lng.ToString("0.00", Inv) & "m", texts(r))
         Next
