@@ -66,7 +66,7 @@ Module Program
                     For i = 0 To sep.GetLength(0) - 1
                         Dim pts() As Hairetsu.POINT = RowPoints(sep, i)
                         For k = 2 To UBound(pts) Step 2
-                            outLst.Add(" " & Num(pts(k - 1).ptX) & " " & Num(pts(k - 1).ptY) & " " & Num(pts(k).ptX) & " " & Num(pts(k).ptY))
+                            outLst.Add(LineRec(pts(k - 1), pts(k)))
                         Next
                     Next
                 End If
@@ -100,7 +100,7 @@ Module Program
                     Dim pts() As Hairetsu.POINT = RowPoints(Hairetsu.stHokou, i)
                     Dim lng As Double = 0
                     For k = 1 To UBound(pts)
-                        outLst.Add(" " & Num(pts(k - 1).ptX) & " " & Num(pts(k - 1).ptY) & " " & Num(pts(k).ptX) & " " & Num(pts(k).ptY))
+                        outLst.Add(LineRec(pts(k - 1), pts(k)))
                         lng = lng + Math.Sqrt((pts(k).ptX - pts(k - 1).ptX) ^ 2 + (pts(k).ptY - pts(k - 1).ptY) ^ 2)
                     Next
                     If UBound(pts) > 0 Then outLst.Add("ch " & Num(pts(0).ptX) & " " & Num(pts(0).ptY) & " 1 0 ""歩行距離 " & (lng / 1000).ToString("0.00", Inv) & "m")
@@ -190,6 +190,11 @@ Module Program
 
     Function SamePnt(ByVal a As Hairetsu.POINT, ByVal b As Hairetsu.POINT) As Boolean
         SamePnt = Math.Abs(a.ptX - b.ptX) < 0.01 And Math.Abs(a.ptY - b.ptY) < 0.01
+    End Function
+
+    '線のレコード（Jw_cad と同じく先頭に空白）
+    Function LineRec(ByVal a As Hairetsu.POINT, ByVal b As Hairetsu.POINT) As String
+        LineRec = " " & Num(a.ptX) & " " & Num(a.ptY) & " " & Num(b.ptX) & " " & Num(b.ptY)
     End Function
 
     Function Num(ByVal d As Double) As String
