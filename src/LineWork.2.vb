@@ -590,8 +590,8 @@ Partial Public Class LineWork
 
         CCnt = stPolylineRng.GetLength(0) - 1
         ReDim sTmpPt(CCnt)
-        ' Crossings have room for 2*(outline count-1)+1 entries. With 3 outlines that is 5 slots,
-        ' and a sixth crossing would throw IndexOutOfRangeException.
+        ' Crossings start with room for 2*(outline count-1)+1 entries and grow when a line
+        ' crosses more edges than that.
         ReDim mTmpPt(CCnt * 2)
         pCnt = 0
         ' The For upper bound is read once on entry, so reusing CCnt below as the vertex count
@@ -621,6 +621,7 @@ Partial Public Class LineWork
                         Next
                         ' Only the first two values from LineIntSec are kept, as X and Y; pt has
                         ' room for four.
+                        If pCnt > UBound(mTmpPt) Then ReDim Preserve mTmpPt(pCnt * 2)
                         mTmpPt(pCnt).ptX = pt(0)
                         mTmpPt(pCnt).ptY = pt(1)
                         pCnt = pCnt + 1
@@ -633,7 +634,9 @@ Partial Public Class LineWork
         ' terminator reads as an empty list.
         If pCnt <> 0 Then
             ' Index 0 is always the line's start point and crossings follow nearest first, so
-            ' entry 1 is the crossing closest to (X1, Y1).
+            ' entry 1 is the crossing closest to (X1, Y1). The result grows past one slot per
+            ' outline when there are more crossings.
+            If pCnt > UBound(sTmpPt) Then ReDim sTmpPt(pCnt)
             sTmpPt(0).ptX = X1
             sTmpPt(0).ptY = Y1
             nCnt = 1

@@ -13,8 +13,8 @@ Partial Public Class LineWork
         Dim n As Integer
         Dim m As Integer
 
-        ' The Sep arrays get kMax + 1 columns before trimming, so HtchSepMake must return at
-        ' most that many points for a row, or the writes below go out of range.
+        ' The Sep arrays get kMax + 1 columns before trimming, and more when HtchSepMake
+        ' returns more points for a row.
         Dim kMax As Integer = Hairetsu.stPolylineRng.GetLength(0) - 1
 
         ' ReDim without Preserve clears what the previous call left. All three line sets are
@@ -51,6 +51,7 @@ Partial Public Class LineWork
                 ' RecMaxCnt starts as row 0's point count and grows to the widest row seen. It
                 ' is never reset afterwards, so it also covers the second and third line sets.
                 RecMaxCnt = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep1, 2) Then ReDim Preserve Hairetsu.HtchLineSep1(RptNum, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep1(0, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep1(0, j).ptY = Edt(j).ptY
@@ -84,6 +85,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 n = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep1, 2) Then ReDim Preserve Hairetsu.HtchLineSep1(RptNum, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep1(i, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep1(i, j).ptY = Edt(j).ptY
@@ -126,6 +128,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 m = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep2, 2) Then ReDim Preserve Hairetsu.HtchLineSep2(RptNum, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep2(i, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep2(i, j).ptY = Edt(j).ptY
@@ -166,6 +169,7 @@ Partial Public Class LineWork
 
                     Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                     m = 0
+                    If UBound(Edt) > UBound(Hairetsu.HtchLineSep3, 2) Then ReDim Preserve Hairetsu.HtchLineSep3(RptNum, UBound(Edt))
                     For j = 0 To UBound(Edt)
 
                         Hairetsu.HtchLineSep3(i, j).ptX = Edt(j).ptX
@@ -231,6 +235,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 RecMaxCnt = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep1, 2) Then ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep1(0, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep1(0, j).ptY = Edt(j).ptY
@@ -261,6 +266,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 n = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep1, 2) Then ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep1(i, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep1(i, j).ptY = Edt(j).ptY
@@ -300,6 +306,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 m = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep1, 2) Then ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep1(RptNum + 1 + i, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep1(RptNum + 1 + i, j).ptY = Edt(j).ptY
@@ -340,6 +347,7 @@ Partial Public Class LineWork
 
                 Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                 m = 0
+                If UBound(Edt) > UBound(Hairetsu.HtchLineSep2, 2) Then ReDim Preserve Hairetsu.HtchLineSep2(RptNum * 2 + 1, UBound(Edt))
                 For j = 0 To UBound(Edt)
                     Hairetsu.HtchLineSep2(i, j).ptX = Edt(j).ptX
                     Hairetsu.HtchLineSep2(i, j).ptY = Edt(j).ptY
@@ -376,6 +384,7 @@ Partial Public Class LineWork
 
                     Dim Edt() As POINT = HtchSepMake(Sx1, Sy1, Ex1, Ey1)
                     m = 0
+                    If UBound(Edt) > UBound(Hairetsu.HtchLineSep3, 2) Then ReDim Preserve Hairetsu.HtchLineSep3(RptNum * 2 + 1, UBound(Edt))
                     For j = 0 To UBound(Edt)
 
                         Hairetsu.HtchLineSep3(i, j).ptX = Edt(j).ptX
@@ -428,8 +437,8 @@ Partial Public Class LineWork
         HokouRouka(0).StPoint.ptY = Ey
 
 
-        Dim Ex2 As Double
-        Dim Ey2 As Double
+        Dim Ex2 As Double = Ex
+        Dim Ey2 As Double = Ey
         Dim SetFlg As Integer
         Dim BasePointFlg As Integer
         Dim RecCnt As Integer = 0
@@ -496,7 +505,7 @@ Partial Public Class LineWork
                     Exit For
                 End If
             Next
-            ' When j > 0 and no line matched, Ex2 still equals Ex, so this adds zero.
+            ' When no line matched, Ex2 still equals Ex, so this adds zero.
             TtlLng = TtlLng + (Math.Sqrt(((Ex - Ex2) ^ 2) + ((Ey - Ey2) ^ 2)))
 
             If SetFlg > 0 Then

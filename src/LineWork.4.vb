@@ -202,10 +202,10 @@ Partial Public Class LineWork
                         ' within 0.01 of either end of the seed line. The check runs before
                         ' the next extension, so the loop ends on the step after the outline
                         ' closes.
-                        If Math.Abs(lastLine.EnPoint.ptX - x5) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y5) < 0.01 Then
+                        If stepCnt <> 0 And Math.Abs(lastLine.EnPoint.ptX - x5) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y5) < 0.01 Then
                             closed = 1
                             Exit While
-                        ElseIf Math.Abs(lastLine.EnPoint.ptX - x6) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y6) < 0.01 Then
+                        ElseIf stepCnt <> 0 And Math.Abs(lastLine.EnPoint.ptX - x6) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y6) < 0.01 Then
                             closed = 1
                             Exit While
                         Else
@@ -490,10 +490,10 @@ Partial Public Class LineWork
                         usedIdx1.Clear()
                         usedIdx2.Clear()
                         linked = 0
-                        If Math.Abs(lastLine.EnPoint.ptX - x5) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y5) < 0.01 Then
+                        If stepCnt <> 0 And Math.Abs(lastLine.EnPoint.ptX - x5) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y5) < 0.01 Then
                             closed = 1
                             Exit While
-                        ElseIf Math.Abs(lastLine.EnPoint.ptX - x6) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y6) < 0.01 Then
+                        ElseIf stepCnt <> 0 And Math.Abs(lastLine.EnPoint.ptX - x6) < 0.01 And Math.Abs(lastLine.EnPoint.ptY - y6) < 0.01 Then
                             closed = 1
                             Exit While
                         Else
@@ -1073,7 +1073,7 @@ Partial Public Class LineWork
                             ElseIf Regex.IsMatch(moji, "階段") Then
                                 kaidanIdx = kaidanIdx + 1
                                 ' Only three stairs are stored. Further stair names raise a
-                                ' notice, but kaidanIdx still rises.
+                                ' notice and are not counted.
                                 If kaidanIdx < 3 Then
                                     For j = 0 To last1
                                         stRoomKaidan(kaidanIdx, j).StPoint.ptX = stRoomAll2(i, j).StPoint.ptX
@@ -1089,6 +1089,7 @@ Partial Public Class LineWork
                                     Next
                                 Else
                                     MessageBox.Show("階段は３カ所まで登録できます。", "注意")
+                                    kaidanIdx = 2
                                 End If
 
                             ElseIf ChoiceRoom <> "" AndAlso Regex.IsMatch(moji, ChoiceRoom) Then
@@ -1250,6 +1251,10 @@ Partial Public Class LineWork
                         End If
                     End If
                 Next
+                ' The split below works from the stair's entrance, not from its last opening.
+                x1 = stKaikoENTKaidan(i, 0).StPoint.ptX : y1 = stKaikoENTKaidan(i, 0).StPoint.ptY
+                x2 = stKaikoENTKaidan(i, 0).EnPoint.ptX : y2 = stKaikoENTKaidan(i, 0).EnPoint.ptY
+                midX = (x1 + x2) / 2 : midY = (y1 + y2) / 2
                 ' Corridor 0 is searched first. Corridor 1 is tried only when no segment of
                 ' corridor 0 was within reach, and its splits go to row 1.
                 If hasEnt <> 0 Then
@@ -1464,8 +1469,9 @@ Partial Public Class LineWork
             ' stHokouEach rows have 11 points, and a room leg uses at most 5: far point, two
             ' via points, door point and foot. stHokou rows have 31 points to hold the
             ' corridor route after the leg.
-            ReDim stHokouEach(lastRoom * 3, 10)
-            ReDim stHokou(lastRoom * 3, 30)
+            ' Each room has up to three doors and each door gets its own row.
+            ReDim stHokouEach((lastRoom + 1) * 3 - 1, 10)
+            ReDim stHokou((lastRoom + 1) * 3 - 1, 30)
             hokouCnt = 0
             For i = 0 To lastRoom
                 hasEnt = 0
@@ -1833,9 +1839,9 @@ Partial Public Class LineWork
                                                                 For r = 0 To last3
                                                                     x10 = stRoomEach(i, r).StPoint.ptX : y10 = stRoomEach(i, r).StPoint.ptY
                                                                     x11 = stRoomEach(i, r).EnPoint.ptX : y11 = stRoomEach(i, r).EnPoint.ptY
-                                                                    If MyCal.JdgLineIntSec2(x3, y3, viaX, viaY, x10, y10, x11, y11) Then cross3 = 1
-                                                                    If MyCal.JdgLineIntSec2(viaX, viaY, x7, y7, x10, y10, x11, y11) Then cross3 = 1
-                                                                    If MyCal.JdgLineIntSec2(x7, y7, x4, y4, x10, y10, x11, y11) Then cross3 = 1
+                                                                    If MyCal.JdgLineIntSec2(x3, y3, x7, y7, x10, y10, x11, y11) Then cross3 = 1
+                                                                    If MyCal.JdgLineIntSec2(x7, y7, viaX, viaY, x10, y10, x11, y11) Then cross3 = 1
+                                                                    If MyCal.JdgLineIntSec2(viaX, viaY, x4, y4, x10, y10, x11, y11) Then cross3 = 1
                                                                 Next
                                                                 If cross3 = 0 Then
 

@@ -27,7 +27,7 @@ Partial Public Class LineWork
         Dim nearNo As Integer
         Dim lt1, lc1, lt2, lc2 As Integer
         Dim len1, len2 As Double
-        Dim lcNum, zeroFlg, curNo, stCnt, enCnt, rgnCnt, maxPnt, stFlg, enFlg As Integer
+        Dim lcNum, zeroFlg, curNo, curNo2, stCnt, enCnt, rgnCnt, maxPnt, stFlg, enFlg As Integer
         Dim ratio As Single
         Dim stLine() As Hairetsu.Line
         Dim bndLine() As Hairetsu.Line
@@ -217,6 +217,7 @@ Partial Public Class LineWork
                         y1 = Hairetsu.stEnterLineCnct(i).Line.StPoint.ptY
                         x2 = Hairetsu.stEnterLineCnct(i).Line.EnPoint.ptX
                         y2 = Hairetsu.stEnterLineCnct(i).Line.EnPoint.ptY
+                        lc1 = Hairetsu.stEnterLineCnct(i).lc
                         curNo = CInt(Hairetsu.stEnterLineCnct(i).YFlg)
                         scale1 = Hairetsu.stEnterLineCnct(i).Scale
                         madoFlg = Hairetsu.stEnterLineCnct(i).MadoFlag
@@ -238,16 +239,16 @@ Partial Public Class LineWork
                                     y4 = Hairetsu.stEnterLine(j).Line.EnPoint.ptY
                                     lt2 = Hairetsu.stEnterLine(j).lt
                                     lc2 = Hairetsu.stEnterLine(j).lc
-                                    ' curNo now holds j's branch flag. The test at 218 needs it to
-                                    ' be 0 as well.
-                                    curNo = CInt(Hairetsu.stEnterLine(j).YFlg)
+                                    ' curNo2 holds j's branch flag. The test at 218 needs it to be
+                                    ' 0 as well.
+                                    curNo2 = CInt(Hairetsu.stEnterLine(j).YFlg)
                                 Else
                                     x3 = Hairetsu.stEnterLineCnct(j).Line.StPoint.ptX
                                     y3 = Hairetsu.stEnterLineCnct(j).Line.StPoint.ptY
                                     x4 = Hairetsu.stEnterLineCnct(j).Line.EnPoint.ptX
                                     y4 = Hairetsu.stEnterLineCnct(j).Line.EnPoint.ptY
-                                    curNo = CInt(Hairetsu.stEnterLineCnct(j).YFlg)
-                                    madoFlg = Hairetsu.stEnterLineCnct(j).MadoFlag
+                                    curNo2 = CInt(Hairetsu.stEnterLineCnct(j).YFlg)
+                                    madoFlg = Hairetsu.stEnterLineCnct(i).MadoFlag
                                 End If
 
                                 ' The Then branch is empty on purpose. A j with the same end
@@ -258,7 +259,7 @@ Partial Public Class LineWork
                                 System.Math.Abs(y4 - y1) < 0.01 And System.Math.Abs(x3 - x2) < 0.01 And _
                                 System.Math.Abs(y3 - y2) < 0.01) Then
                                 Else
-                                    If (curNo = 0 And ((lt2 = 1 And lc2 = lcNum) Or Hairetsu.ClrFree = True Or passNo > 0)) Then
+                                    If (curNo2 = 0 And ((lt2 = 1 And lc2 = lcNum) Or Hairetsu.ClrFree = True Or passNo > 0)) Then
                                         ' Merged result: the pair of end points farthest apart
                                         ' among the four. For i (0,0)-(10,0) and j (5,0)-(15,0)
                                         ' the six distances are 10, 5, 15, 5, 5, 10. The largest
@@ -575,7 +576,7 @@ Partial Public Class LineWork
 
             ' Capacity for walls and side/edge lines grows with the square of the merged count.
             ' With lastNo 0 the Else branch gives one slot, and no pair can form because j must
-            ' differ from i.
+            ' differ from i. There are at most lastNo walls of up to four side/edge lines each.
             If lastNo = -1 Then
                 ReDim Hairetsu.stWall(-1)
                 ReDim Hairetsu.stPreLine(-1)
@@ -584,10 +585,10 @@ Partial Public Class LineWork
                 ReDim Hairetsu.stPreLine(3)
             ElseIf lastNo = 2 Then
                 ReDim Hairetsu.stWall(5)
-                ReDim Hairetsu.stPreLine(5)
+                ReDim Hairetsu.stPreLine(7)
             Else
                 ReDim Hairetsu.stWall(lastNo * lastNo)
-                ReDim Hairetsu.stPreLine(lastNo * lastNo)
+                ReDim Hairetsu.stPreLine(Math.Max(lastNo * lastNo, lastNo * 4))
             End If
 
             ' ratio sets how far an end edge's length may stray from the wall width. A looser
@@ -1178,7 +1179,7 @@ Partial Public Class LineWork
                                     If num > maxPnt Then maxPnt = num
 
                                     If i = lastNo Then Exit For
-                                    usedList.Add(j + 1)
+                                    usedList.Add(j)
                                     Exit Do
 
                                 Else
@@ -1373,7 +1374,7 @@ Partial Public Class LineWork
                                 rgnCnt = rgnCnt + 1
                                 If num > maxPnt Then maxPnt = num
                                 If i = lastNo Then Exit For
-                                usedList.Add(j + 1)
+                                usedList.Add(j)
                                 Exit Do
                             Else
                                 x4 = x3
@@ -1470,8 +1471,8 @@ Partial Public Class LineWork
 
             num = -1
             rngMax = Hairetsu.stPolylineRng.GetLength(0) - 1
-            ' rngPoly has the same shape as stPolylineRng. Rows left unset stay at (0,0) and read
-            ' as empty.
+            ' rngPoly has the same shape as stPolylineRng. The kept rows fill it from row 0, and
+            ' rows left unset stay at (0,0) and read as empty.
             ReDim rngPoly(rngMax, Hairetsu.stPolylineRng.GetLength(1) - 1)
 
             For i = 0 To rngMax
@@ -1531,15 +1532,15 @@ Partial Public Class LineWork
                         For j = 0 To pntMax
                             x1 = Cnt(j).ptX
                             y1 = Cnt(j).ptY
-                            rngPoly(i, j).ptX = x1
-                            rngPoly(i, j).ptY = y1
+                            rngPoly(num + 1, j).ptX = x1
+                            rngPoly(num + 1, j).ptY = y1
                         Next
                     Else
                         For j = 0 To pntMax
                             x1 = Cnt(j).ptX
                             y1 = Cnt(j).ptY
-                            rngPoly(i, pntMax - j).ptX = x1
-                            rngPoly(i, pntMax - j).ptY = y1
+                            rngPoly(num + 1, pntMax - j).ptX = x1
+                            rngPoly(num + 1, pntMax - j).ptY = y1
                         Next
                     End If
                     num = num + 1

@@ -6,6 +6,8 @@ Imports ClassLibraryThings
 ''' exactly (0,0) is treated as an empty or terminating slot throughout.
 ''' </summary>
 Module ModelWork
+    ' One generator for every shuffle, so that calls made close together do not share a seed.
+    Private ReadOnly RndmGen As New Random
     '分割する閉領域を作る点列を順にたどった際の面積を求める
     '面積が正であれば左回り、負であれば右回り(%_area_of_polygon)
     Public Function AreaCal(ByVal PolyLine() As Hairetsu.POINT) As Double
@@ -75,7 +77,7 @@ Module ModelWork
         ' step swaps the last unshuffled slot with a random slot at or before it. Example: num = 3
         ' can give 2,0,3,1.
         Dim ary(num) As Integer
-        Dim rndm = New Random()
+        Dim rndm = RndmGen
         For i = 0 To num
             ary(i) = i
         Next i
@@ -150,7 +152,7 @@ Module ModelWork
         Dim cdInum2 As New List(Of Integer)
         Dim SaveLoop As New List(Of Integer)  'Loopのループカウント
 
-        Dim rnd As New System.Random
+        Dim rnd As System.Random = RndmGen
 
         colX = stPolylineIn.GetLength(0) - 1
         rowY = stPolylineIn.GetLength(1) - 1
@@ -232,10 +234,10 @@ Module ModelWork
                         Call cdInum2.Clear()
                         ReDim stCandiLine(10000)    '候補線の備忘録を初期化
                         ReDim stCandiRange(10000)    '候補線の組合せを初期化
-                        ' Only the very first cut works on the original outline stPolylineOt.
-                        ' Every later cut works on the remainder left in stRange2, copied point by
-                        ' point. If no remainder exists yet, a one-point outline is used.
-                        If Loop01 = RndmNum And I = 0 Then
+                        ' Until a cut has succeeded, cuts work on the original outline
+                        ' stPolylineOt. Every later cut works on the remainder left in stRange2,
+                        ' copied point by point.
+                        If SaveNum = 0 Then
                             rowZ = UBound(stPolylineOt)
                             stPolyLine = stPolylineOt
                         Else
@@ -491,7 +493,7 @@ Module ModelWork
                                         PntCnt = PntCnt + 1
                                     End If
                                 Next
-                                For K = 0 To K2
+                                For K = 0 To K2 - 1
                                     stCandiRange(CndNum).Range(2 + PntCnt).ptX = stPolyLine(K).ptX    '連続する点を記録
                                     stCandiRange(CndNum).Range(2 + PntCnt).ptY = stPolyLine(K).ptY
                                     PntCnt = PntCnt + 1
@@ -628,7 +630,7 @@ Module ModelWork
                                     PntCnt = PntCnt + 1
                                 End If
                             Next
-                            For K = 0 To K1
+                            For K = 0 To K1 - 1
                                 stIrekoRange(Num).stRange2(2 + PntCnt).ptX = stPolyLine(K).ptX    '連続する点を記録
                                 stIrekoRange(Num).stRange2(2 + PntCnt).ptY = stPolyLine(K).ptY
                                 PntCnt = PntCnt + 1
@@ -1006,11 +1008,11 @@ Module ModelWork
         Dim StrtPoly2() As Hairetsu.POINT
         Dim TriTemp(2) As Hairetsu.POINT
         ChckFlg = 0
-        SS = AreaCal(stStrtPoly)
         rowY = UBound(stStrtPoly)
         If rowY < 2 Then
             Exit Sub
         End If
+        SS = AreaCal(stStrtPoly)
 
         ' StrtPolyOrg keeps the original points because stStrtPoly is only reassigned to new
         ' arrays below, never written in place.
@@ -1746,7 +1748,7 @@ Retry01:
             ReDim Preserve lnRange2(0)
         End If
 
-        Num1 = UBound(lnRange2)
+        Num1 = UBound(lnRange2) + 1
 
         For i = 1 To Num1
             X1 = lnRange1(i - 1).StPoint.ptX
@@ -1998,8 +2000,8 @@ Retry01:
                 ' nearest.
                 DB = 10000000.0F
                 Others = 0
-                ' A line whose start x is 0 counts as an empty slot.
-                If stLineLstB(0).StPoint.ptX <> 0 Then
+                ' A line whose start is (0,0) counts as an empty slot.
+                If stLineLstB(0).StPoint.ptX <> 0 Or stLineLstB(0).StPoint.ptY <> 0 Then
                     If LoopCnt = 1 Then
                         nX1 = stLineLstB(Num2 - 1).StPoint.ptX
                         nY1 = stLineLstB(Num2 - 1).StPoint.ptY
@@ -2015,7 +2017,7 @@ Retry01:
                     ' other line. Lines equal to the current one, lying along it or containing it
                     ' are skipped.
                     For i = 1 To UBound(stLineT) + 1
-                        If stLineLstB(i - 1).StPoint.ptX <> 0 Then
+                        If stLineLstB(i - 1).StPoint.ptX <> 0 Or stLineLstB(i - 1).StPoint.ptY <> 0 Then
                             X1 = stLineLstB(i - 1).StPoint.ptX
                             Y1 = stLineLstB(i - 1).StPoint.ptY
                             X2 = stLineLstB(i - 1).EnPoint.ptX
@@ -2122,7 +2124,7 @@ Retry01:
                         End If
 
                         '最初の始点と終点が一致する場合は終了#終点が一致を判定しないと別閉区間の振り分けでエラー#一部を集計してメニュー利用可能
-                        If stLineEnd(0).StPoint.ptX <> 0.0 And
+                        If (stLineEnd(0).StPoint.ptX <> 0.0 Or stLineEnd(0).StPoint.ptY <> 0.0) And
                             Math.Abs(stLineEnd(0).StPoint.ptX - stLineEnd(LoopCnt - 1).EnPoint.ptX) < 0.0001 And
                             Math.Abs(stLineEnd(0).StPoint.ptY - stLineEnd(LoopCnt - 1).EnPoint.ptY) < 0.0001 And
                             dtVal = 0 Then   'stLineEndに新しい（各）ポリゴン
@@ -2130,8 +2132,8 @@ Retry01:
                             ' within 0.0001. Its area is AreaCal2 made absolute and divided by
                             ' 1000². It is stored unless an equal area (within 0.0001) is already
                             ' stored, because different start lines can trace the same loop.
-                            ' FltNum advances in both cases, so a duplicate leaves its row empty
-                            ' and its SqareSum entry at 0.
+                            ' FltNum advances only for a stored loop, so the areas stay in step
+                            ' with the rows of lnLstSum.
                             FlgA = 1
                             ReDim Preserve stLineEnd(LoopCnt - 1)
                             Sqr1 = Math.Abs(AreaCal2(stLineEnd) / (1000 ^ 2))
@@ -2162,7 +2164,7 @@ Retry01:
                                     Next
                                 End If
                             End If
-                            FltNum = FltNum + 1
+                            If FltNum = 0 Or TempFlg = 0 Then FltNum = FltNum + 1
                             ' The + 0.00001 margin keeps the first of several equal-area loops.
                             ' lnLst keeps this array itself. stLineEnd is re-created by ReDim for
                             ' every start line, so later walks do not overwrite lnLst.

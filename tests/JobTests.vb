@@ -10,11 +10,22 @@ Public Class JobTests
     'plan.txt：外周 (1000,1000)-(8000,5000)、壁厚 150、部屋 2 つ
     Private Shared ReadOnly PlanRooms As Double(,) = {{1150, 1150, 4500, 4850}, {4650, 1150, 7850, 4850}}
 
-    Private Shared Function RunJob(sample As String, ParamArray args() As String) As String()
+    ' サンプルの行を "元の行=>新しい行|新しい行" で置き換える（右辺が空なら削除）
+    Private Shared Function Sample(name As String, ParamArray edits() As String) As List(Of String)
+        Dim recs = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), SJis).ToList()
+        For Each e In edits
+            Dim i = recs.IndexOf(e.Substring(0, e.IndexOf("=>")))
+            recs.RemoveAt(i)
+            recs.InsertRange(i, e.Substring(e.IndexOf("=>") + 2).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries))
+        Next
+        Return recs
+    End Function
+
+    Private Shared Function RunJob(recs As List(Of String), ParamArray args() As String) As String()
         Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Dim cur = Environment.CurrentDirectory
         Directory.CreateDirectory(dir)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sample), Path.Combine(dir, "JWC_TEMP.TXT"))
+        File.WriteAllLines(Path.Combine(dir, "JWC_TEMP.TXT"), recs, SJis)
         Try
             Environment.CurrentDirectory = dir
             Program.Main(args)
@@ -38,7 +49,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub HatchLiesInTheWallsAndNotInTheRooms()
-        Dim recs = RunJob("plan.txt", "hatch", "lc=2")
+        Dim recs = RunJob(Sample("plan.txt"), "hatch", "lc=2")
         Assert.NotEmpty(recs)
         Dim partition = 0
         For Each rec In recs
@@ -56,8 +67,54 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub HatchArraysGrowWithTheCrossingsAndTheWalls()
+        ' 外形が 1 行だけでも、ハッチ線ごとの交点（2 つ）がすべて残る
+        Dim xy = {1000.0, 1000, 2000, 1000, 2000, 2000, 1000, 2000, 1000, 1000}
+        ReDim Hairetsu.stPolylineRng(0, 4)
+        For k = 0 To 4
+            Hairetsu.stPolylineRng(0, k).ptX = xy(k * 2) : Hairetsu.stPolylineRng(0, k).ptY = xy(k * 2 + 1)
+        Next
+        Hairetsu.LnAngl = 45 : Hairetsu.GrpPtch = 100 : Hairetsu.LnPtch = 30 : Hairetsu.HtchType = 1
+        Call New LineWork().HatchMake(True)
+        Dim segs = 0
+        For i = 0 To Hairetsu.HtchLineSep1.GetLength(0) - 1
+            If Hairetsu.HtchLineSep1(i, 2).ptX <> 0 Then
+                segs += 1
+                For k = 1 To 2
+                    Assert.InRange(Hairetsu.HtchLineSep1(i, k).ptX, 999.999, 2000.001)
+                    Assert.InRange(Hairetsu.HtchLineSep1(i, k).ptY, 999.999, 2000.001)
+                Next
+            End If
+        Next
+        Assert.True(segs > 10)
+        ' 平行な 3 本・4 本の線（窓にならない間隔）は、1 本の線を挟む壁が 2 つ・3 つになる
+        For Each ys In {({1000, 1100, 1230}), ({1000, 1100, 1230, 1400})}
+            Dim recs = Sample("plan.txt").Take(15).ToList()
+            recs.AddRange(ys.Select(Function(y) " 1000 " & y & " 3000 " & y))
+            Dim outs = RunJob(recs, "hatch")
+            Assert.All(outs, Sub(r) Assert.InRange(Nums(r)(1), 999.999, 1400.001))
+            Assert.NotEmpty(outs)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MergeJoinsPastABranchLineAndKeepsEachLinesWindowFlag()
+        ' 下の外壁線が 2 本に分かれ、その間に枝分かれした別色の線がある。窓（等間隔の平行線 3 本）は最後
+        Dim p = Path.GetTempFileName()
+        File.WriteAllLines(p, Sample("plan.txt", " 1000 1000 8000 1000=> 1000 1000 4000 1000|lc3| 1150 1150 1100 1100|lc2| 4000 1000 8000 1000",
+                                     " 4650 4850 4650 1150=> 4650 4850 4650 1150| 2000 6000 3000 6000| 2000 6050 3000 6050| 2000 6100 3000 6100"), SJis)
+        Program.ReadTemp(p)
+        Dim lw As New LineWork With {.MaxWallWdth = 300, .MinWallWdth = 50, .MaxClmnWdth = 600, .KabeYuka = True}
+        Dim n As Integer
+        lw.ParaLineMake(2, False, 3, 1, n)
+        Assert.Equal(3, n)      '窓の印が他の線に移らないので、外周と部屋 2 つ
+        Assert.Contains(Hairetsu.stEnterLineCnct, Function(l) l.Line.StPoint.ptX = 1000 And l.Line.EnPoint.ptX = 8000 And l.Line.EnPoint.ptY = 1000)
+        Assert.Equal(3, Hairetsu.stEnterLineCnct.Count(Function(l) l.MadoFlag))
+    End Sub
+
+    <Fact>
     Public Sub SolidTrianglesFillTheWallBand()
-        Dim recs = RunJob("plan.txt", "solid")
+        Dim recs = RunJob(Sample("plan.txt"), "solid")
         Dim area = 0.0
         For Each rec In recs
             Assert.StartsWith("sl ", rec)
@@ -69,12 +126,41 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SolidKeepsTheRoomsAsHolesWhenARowIsCutAtTheOrigin()
+        ' 原点にかかる小さな壁の囲み：外側の行は (0,0) で始まり空として読まれる
+        Dim recs = RunJob(Sample("plan.txt", " 1000 1000 8000 1000=> 0 0 500 0| 500 0 500 500| 500 500 0 500| 0 500 0 0| 150 150 350 150|" &
+                                                  " 350 150 350 350| 350 350 150 350| 150 350 150 150| 1000 1000 8000 1000"), "solid")
+        Dim area = 0.0
+        For Each v In recs.Select(Function(r) Nums(r)).Where(Function(t) t(0) > 900)
+            area += Math.Abs((v(2) - v(0)) * (v(5) - v(1)) - (v(4) - v(0)) * (v(3) - v(1))) / 2
+            Assert.False(InPlanRoom((v(0) + v(2) + v(4)) / 3, (v(1) + v(3) + v(5)) / 3))
+        Next
+        Assert.Equal(7000.0 * 4000 - 3350 * 3700 - 3200 * 3700, area, 0)
+    End Sub
+
+    <Fact>
+    Public Sub OffsetMakeKeepsTheAreaOfEachSeparateLoop()
+        ' 細い首でつながった 2 部屋（右回り）は、後退 300 で 1.96 m2 と 3.36 m2 の 2 つの輪になる
+        Dim xy = {1000.0, 1000, 1000, 3000, 3000, 3000, 3000, 2100, 4000, 2100, 4000, 3000, 7000, 3000, 7000, 1000, 4000, 1000, 4000, 1900, 3000, 1900, 3000, 1000}
+        Dim ln(11) As Hairetsu.Line
+        For i = 0 To 11
+            ln(i).StPoint.ptX = xy(i * 2) : ln(i).StPoint.ptY = xy(i * 2 + 1)
+            ln(i).EnPoint.ptX = xy(((i + 1) Mod 12) * 2) : ln(i).EnPoint.ptY = xy(((i + 1) Mod 12) * 2 + 1)
+        Next
+        Dim sqr As Double
+        ModelWork.OffsetMake(ln, 300, sqr)
+        Assert.Equal(3.36, sqr, 6)
+        Assert.Equal({1.96, 3.36}, Hairetsu.SqareSum.Select(Function(a) Math.Round(a, 6)))
+        Assert.Equal(4300.0, Hairetsu.lnLstSum(1, 0).StPoint.ptX)
+    End Sub
+
+    <Fact>
     Public Sub RouteRunsFromEachRoomThroughItsDoorToTheStair()
         'route.txt：洋室1 x 1150-4500・階段 x 4650-6650・洋室2 x 6800-10000（y 2500-6000）、出入口は
         'y 2350-2500 の壁の x 2000-2800・5250-6050・8000-8800、廊下 y 1150-2350
         Dim rooms = New Double(,) {{1150, 2500, 4500, 6000}, {6800, 2500, 10000, 6000}}
         Dim doors = {2000.0, 2800.0, 8000.0, 8800.0}
-        Dim recs = RunJob("route.txt", "route")
+        Dim recs = RunJob(Sample("route.txt"), "route")
         Dim routes As New List(Of List(Of Double()))
         Dim texts As New List(Of String)
         For Each rec In recs
@@ -101,6 +187,20 @@ Public Class JobTests
             Dim lng = segs.Sum(Function(s) Math.Sqrt((s(2) - s(0)) ^ 2 + (s(3) - s(1)) ^ 2)) / 1000
             Assert.Equal("ch " & segs(0)(0).ToString(Inv) & " " & segs(0)(1).ToString(Inv) & " 1 0 ""歩行距離 " & lng.ToString("0.00", Inv) & "m", texts(r))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub RouteTakesEveryDoorOfARoomAndTheStairsCorridorDoor()
+        ' 洋室2 の名前を消し、洋室1 に 2 つ目の扉（x 3400-4000）：扉ごとに経路が 1 本ずつ
+        Dim recs = RunJob(Sample("route.txt", "ch 8400 4500 1 0 ""洋室2=>",
+                                 " 2800 2350 5250 2350=> 2800 2350 3400 2350| 4000 2350 5250 2350| 3400 2350 3400 2500| 4000 2350 4000 2500",
+                                 " 2800 2500 4500 2500=> 2800 2500 3400 2500| 4000 2500 4500 2500"), "route")
+        Assert.Equal(2, recs.Count(Function(r) r.StartsWith("ch ")))
+        Assert.Contains(recs, Function(r) r.StartsWith(" 3700 2800 3700 2050"))
+        ' 階段の最後の開口は洋室2 への横の扉（x 6650-6800、y 4000-4800）でも、経路は廊下側の扉に着く
+        recs = RunJob(Sample("route.txt", " 6650 2500 6650 6000=> 6650 2500 6650 4000| 6650 4800 6650 6000| 6650 4000 6800 4000| 6650 4800 6800 4800",
+                             " 6800 6000 6800 2500=> 6800 6000 6800 4800| 6800 4000 6800 2500"), "route")
+        Assert.Equal(2, recs.Count(Function(r) r.StartsWith(" 5650 2050 5650 2500")))
     End Sub
 
     <Fact>
