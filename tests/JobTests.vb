@@ -47,6 +47,17 @@ Public Class JobTests
         Return InRect(PlanRooms, 0, x, y) Or InRect(PlanRooms, 1, x, y)
     End Function
 
+    ' sl の三角形の重心が plan.txt の部屋に入らないことを確かめ、面積の和を返す
+    Private Shared Function AreaOutsideThePlanRooms(recs As IEnumerable(Of String)) As Double
+        Dim area = 0.0
+        For Each rec In recs
+            Dim v = Nums(rec)
+            area += Math.Abs((v(2) - v(0)) * (v(5) - v(1)) - (v(4) - v(0)) * (v(3) - v(1))) / 2
+            Assert.False(InPlanRoom((v(0) + v(2) + v(4)) / 3, (v(1) + v(3) + v(5)) / 3), rec)
+        Next
+        Return area
+    End Function
+
     <Fact>
     Public Sub HatchLiesInTheWallsAndNotInTheRooms()
         Dim recs = RunJob(Sample("plan.txt"), "hatch", "lc=2")
@@ -115,14 +126,8 @@ Public Class JobTests
     <Fact>
     Public Sub SolidTrianglesFillTheWallBand()
         Dim recs = RunJob(Sample("plan.txt"), "solid")
-        Dim area = 0.0
-        For Each rec In recs
-            Assert.StartsWith("sl ", rec)
-            Dim v = Nums(rec)
-            area += Math.Abs((v(2) - v(0)) * (v(5) - v(1)) - (v(4) - v(0)) * (v(3) - v(1))) / 2
-            Assert.False(InPlanRoom((v(0) + v(2) + v(4)) / 3, (v(1) + v(3) + v(5)) / 3), rec)
-        Next
-        Assert.Equal(7000.0 * 4000 - 3350 * 3700 - 3200 * 3700, area, 0)
+        Assert.All(recs, Sub(rec) Assert.StartsWith("sl ", rec))
+        Assert.Equal(7000.0 * 4000 - 3350 * 3700 - 3200 * 3700, AreaOutsideThePlanRooms(recs), 0)
     End Sub
 
     <Fact>
@@ -130,12 +135,7 @@ Public Class JobTests
         ' 原点にかかる小さな壁の囲み：外側の行は (0,0) で始まり空として読まれる
         Dim recs = RunJob(Sample("plan.txt", " 1000 1000 8000 1000=> 0 0 500 0| 500 0 500 500| 500 500 0 500| 0 500 0 0| 150 150 350 150|" &
                                                   " 350 150 350 350| 350 350 150 350| 150 350 150 150| 1000 1000 8000 1000"), "solid")
-        Dim area = 0.0
-        For Each v In recs.Select(Function(r) Nums(r)).Where(Function(t) t(0) > 900)
-            area += Math.Abs((v(2) - v(0)) * (v(5) - v(1)) - (v(4) - v(0)) * (v(3) - v(1))) / 2
-            Assert.False(InPlanRoom((v(0) + v(2) + v(4)) / 3, (v(1) + v(3) + v(5)) / 3))
-        Next
-        Assert.Equal(7000.0 * 4000 - 3350 * 3700 - 3200 * 3700, area, 0)
+        Assert.Equal(7000.0 * 4000 - 3350 * 3700 - 3200 * 3700, AreaOutsideThePlanRooms(recs.Where(Function(r) Nums(r)(0) > 900)), 0)
     End Sub
 
     <Fact>
