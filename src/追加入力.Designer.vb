@@ -22,35 +22,35 @@ Partial Class 追加入力
     'コード エディターを使って変更しないでください。
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Button3 = New Button()
-        詳細 = New Button()
+        ButtonCancel = New Button()
+        ButtonOK = New Button()
         Label5 = New Label()
-        TextBox2 = New TextBox()
+        TextBoxLnClr = New TextBox()
         Label2 = New Label()
         Label1 = New Label()
         SuspendLayout()
         ' 
-        ' Button3
+        ' ButtonCancel
         ' 
-        Button3.BackColor = SystemColors.ButtonFace
-        Button3.Location = New System.Drawing.Point(32, 118)
-        Button3.Margin = New Padding(4, 3, 4, 3)
-        Button3.Name = "Button3"
-        Button3.Size = New Size(134, 28)
-        Button3.TabIndex = 89
-        Button3.Text = "キャンセル"
-        Button3.UseVisualStyleBackColor = False
+        ButtonCancel.BackColor = SystemColors.ButtonFace
+        ButtonCancel.Location = New System.Drawing.Point(32, 118)
+        ButtonCancel.Margin = New Padding(4, 3, 4, 3)
+        ButtonCancel.Name = "ButtonCancel"
+        ButtonCancel.Size = New Size(134, 28)
+        ButtonCancel.TabIndex = 89
+        ButtonCancel.Text = "キャンセル"
+        ButtonCancel.UseVisualStyleBackColor = False
         ' 
-        ' 詳細
+        ' ButtonOK
         ' 
-        詳細.BackColor = SystemColors.ButtonHighlight
-        詳細.Location = New System.Drawing.Point(32, 166)
-        詳細.Margin = New Padding(4, 3, 4, 3)
-        詳細.Name = "詳細"
-        詳細.Size = New Size(134, 28)
-        詳細.TabIndex = 88
-        詳細.Text = "O　K"
-        詳細.UseVisualStyleBackColor = False
+        ButtonOK.BackColor = SystemColors.ButtonHighlight
+        ButtonOK.Location = New System.Drawing.Point(32, 166)
+        ButtonOK.Margin = New Padding(4, 3, 4, 3)
+        ButtonOK.Name = "ButtonOK"
+        ButtonOK.Size = New Size(134, 28)
+        ButtonOK.TabIndex = 88
+        ButtonOK.Text = "O　K"
+        ButtonOK.UseVisualStyleBackColor = False
         ' 
         ' Label5
         ' 
@@ -62,14 +62,14 @@ Partial Class 追加入力
         Label5.TabIndex = 87
         Label5.Text = "線（色）番号："
         ' 
-        ' TextBox2
+        ' TextBoxLnClr
         ' 
-        TextBox2.Location = New System.Drawing.Point(118, 79)
-        TextBox2.Margin = New Padding(4, 3, 4, 3)
-        TextBox2.Name = "TextBox2"
-        TextBox2.Size = New Size(42, 22)
-        TextBox2.TabIndex = 86
-        TextBox2.TextAlign = HorizontalAlignment.Right
+        TextBoxLnClr.Location = New System.Drawing.Point(118, 79)
+        TextBoxLnClr.Margin = New Padding(4, 3, 4, 3)
+        TextBoxLnClr.Name = "TextBoxLnClr"
+        TextBoxLnClr.Size = New Size(42, 22)
+        TextBoxLnClr.TabIndex = 86
+        TextBoxLnClr.TextAlign = HorizontalAlignment.Right
         ' 
         ' Label2
         ' 
@@ -96,10 +96,10 @@ Partial Class 追加入力
         AutoScaleDimensions = New SizeF(8F, 15F)
         AutoScaleMode = AutoScaleMode.Font
         ClientSize = New Size(201, 218)
-        Controls.Add(Button3)
-        Controls.Add(詳細)
+        Controls.Add(ButtonCancel)
+        Controls.Add(ButtonOK)
         Controls.Add(Label5)
-        Controls.Add(TextBox2)
+        Controls.Add(TextBoxLnClr)
         Controls.Add(Label2)
         Controls.Add(Label1)
         Margin = New Padding(2, 2, 2, 2)
@@ -111,10 +111,10 @@ Partial Class 追加入力
         ResumeLayout(False)
         PerformLayout()
     End Sub
-    Friend WithEvents Button3 As Button
-    Friend WithEvents 詳細 As Button
+    Friend WithEvents ButtonCancel As Button
+    Friend WithEvents ButtonOK As Button
     Friend WithEvents Label5 As Label
-    Friend WithEvents TextBox2 As TextBox
+    Friend WithEvents TextBoxLnClr As TextBox
     Friend WithEvents Label2 As Label
     Friend WithEvents Label1 As Label
 End Class

@@ -1,5 +1,5 @@
 Public Class 追加入力
-    Private Sub Form4_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub 追加入力_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
     End Sub
 
@@ -7,10 +7,10 @@ Public Class 追加入力
     ''' <summary>
     ''' Click handler of the button captioned "O K".
     ''' </summary>
-    Private Sub 詳細_Click(sender As Object, e As EventArgs) Handles 詳細.Click
+    Private Sub ButtonOK_Click(sender As Object, e As EventArgs) Handles ButtonOK.Click
         Dim lc As Integer
         '整数が入っていれば壁の線色として渡す。空欄や数字以外なら開いたまま
-        If Integer.TryParse(TextBox2.Text, lc) Then
+        If Integer.TryParse(TextBoxLnClr.Text, lc) Then
             Hairetsu.iCngLnClr = lc
             DialogResult = DialogResult.OK
         End If
@@ -19,7 +19,7 @@ Public Class 追加入力
     ''' <summary>
     ''' Click handler of the button captioned キャンセル.
     ''' </summary>
-    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
+    Private Sub ButtonCancel_Click(sender As Object, e As EventArgs) Handles ButtonCancel.Click
         DialogResult = DialogResult.Cancel
     End Sub
 End Class

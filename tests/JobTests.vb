@@ -226,21 +226,21 @@ Public Class JobTests
     Public Sub WallColourDialogStoresAWholeNumberOnly()
         Using dlg As New 追加入力
             dlg.Show()
-            Dim ok = CType(dlg.Controls("詳細"), Button)
-            dlg.Controls("TextBox2").Text = ""
+            Dim ok = CType(dlg.Controls("ButtonOK"), Button)
+            dlg.Controls("TextBoxLnClr").Text = ""
             ok.PerformClick()
             Assert.Equal(DialogResult.None, dlg.DialogResult)
-            dlg.Controls("TextBox2").Text = "x"
+            dlg.Controls("TextBoxLnClr").Text = "x"
             ok.PerformClick()
             Assert.Equal(DialogResult.None, dlg.DialogResult)
-            dlg.Controls("TextBox2").Text = "7"
+            dlg.Controls("TextBoxLnClr").Text = "7"
             ok.PerformClick()
             Assert.Equal(DialogResult.OK, dlg.DialogResult)
             Assert.Equal(7, Hairetsu.iCngLnClr)
         End Using
         Using dlg As New 追加入力
             dlg.Show()
-            CType(dlg.Controls("Button3"), Button).PerformClick()
+            CType(dlg.Controls("ButtonCancel"), Button).PerformClick()
             Assert.Equal(DialogResult.Cancel, dlg.DialogResult)
         End Using
     End Sub
