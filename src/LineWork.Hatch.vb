@@ -271,12 +271,12 @@ Partial Public Class LineWork
     Public Sub HatchMake(ByVal CHKFlg As Boolean)
         Dim k As Integer, T As Integer, vl As Integer
         Dim pt1X As Double, pt1Y As Double, pt2X As Double, pt2Y As Double
-        Dim pt3(1) As Double, pt4() As Double
-        Dim vlX As Double, vlY As Double, rng As Single
+        Dim pt3(1) As Double
+        Dim rng As Single
         Dim MaxX As Double, MaxY As Double, MinX As Double, MinY As Double
         Dim LNCntFlg As Integer, CntI As Integer, LNmxCnt As Integer, SepCnt As Integer
-        Dim stPDlg As Line, LnPch As Double, GrpPch As Double
-        Dim PchSl As Double, PchSn As Double, ShftLn As Double, PtNm1 As Single
+        Dim LnPch As Double, GrpPch As Double
+        Dim PchSl As Double, PchSn As Double, PtNm1 As Single
         Dim SumLen As Double, SumLen1 As Double, SumLen2 As Double, SumLen3 As Double
         Dim PreSumLen2 As Double, PreSumLen3 As Double
 
@@ -584,7 +584,7 @@ Partial Public Class LineWork
     Public Function HtchSepMake(ByVal X1 As Double, ByVal Y1 As Double, ByVal X2 As Double, ByVal Y2 As Double) As POINT()
         Dim i As Integer, k As Integer, CCnt As Integer, pCnt As Integer
         Dim pt3X As Double, pt3Y As Double, pt4X As Double, pt4Y As Double
-        Dim vlX As Double, vlY As Double, pt(3) As Double, sTmpPt() As POINT
+        Dim pt(3) As Double, sTmpPt() As POINT
         Dim mTmpPt() As POINT, dst As Double, pTmpDst As Double
         Dim nCnt As Integer, nIdx As Integer
 

@@ -44,7 +44,7 @@ Module ModelWork
         ' Same shoelace sum over the lines' start points, with the sign kept: counter-clockwise
         ' order gives a positive area. Fewer than three lines returns 0. End points are not read,
         ' so each line must start where the previous one ended.
-        Dim AreaCal = 0.0
+        Dim AreaSum = 0.0
         Dim LoopNum = UBound(stLine)
         Dim x1 As Double
         Dim y0 As Double
@@ -66,9 +66,9 @@ Module ModelWork
                     y0 = stLine(LoopNum - 1).StPoint.ptY
                     y2 = stLine(0).StPoint.ptY
                 End If
-                AreaCal += x1 * (y2 - y0)
+                AreaSum += x1 * (y2 - y0)
             Next
-            AreaCal2 = AreaCal / 2.0
+            AreaCal2 = AreaSum / 2.0
         End If
     End Function
     '0からまとまった整数の乱数を作る
@@ -77,7 +77,6 @@ Module ModelWork
         ' step swaps the last unshuffled slot with a random slot at or before it. Example: num = 3
         ' can give 2,0,3,1.
         Dim ary(num) As Integer
-        Dim rndm = RndmGen
         For i = 0 To num
             ary(i) = i
         Next i
@@ -86,7 +85,7 @@ Module ModelWork
         Dim tmp As Integer = 1
         While (leftNum > 1)
             leftNum -= 1
-            swapNum = rndm.Next(leftNum + 1)
+            swapNum = RndmGen.Next(leftNum + 1)
             tmp = ary(swapNum)
             ary(swapNum) = ary(leftNum)
             ary(leftNum) = tmp
@@ -152,8 +151,6 @@ Module ModelWork
         Dim cdInum2 As New List(Of Integer)
         Dim SaveLoop As New List(Of Integer)  'Loopのループカウント
 
-        Dim rnd As System.Random = RndmGen
-
         colX = stPolylineIn.GetLength(0) - 1
         rowY = stPolylineIn.GetLength(1) - 1
         rowZ = UBound(stPolylineOt)
@@ -163,10 +160,10 @@ Module ModelWork
             RndmNum = 0
             lpEnd = colX
         ElseIf RndmFlg = 1 Then
-            ' rnd.Next(colX) gives a start in 0..colX-1. lpEnd is offset by the same amount, so
+            ' RndmGen.Next(colX) gives a start in 0..colX-1. lpEnd is offset by the same amount, so
             ' there are still colX + 1 passes. RndmFlg values other than 0 and 1 leave both at 0,
             ' giving one pass.
-            RndmNum = rnd.Next(colX)
+            RndmNum = RndmGen.Next(colX)
             lpEnd = RndmNum + colX
         End If
 
@@ -1461,7 +1458,7 @@ Retry01:
     ''' are not read. PointNm &lt;= 0 returns 0.
     ''' </summary>
     Public Function AreaCalC(ByVal stLine As Hairetsu.LineType, ByVal PointNm As Integer) As Double
-        Dim AreaCal = 0.0
+        Dim AreaSum = 0.0
         Dim LoopNum = PointNm
         Dim x1 As Double
         Dim y0 As Double
@@ -1483,9 +1480,9 @@ Retry01:
                     y0 = stLine.Y1(LoopNum - 1)
                     y2 = stLine.Y1(0)
                 End If
-                AreaCal += x1 * (y2 - y0)
+                AreaSum += x1 * (y2 - y0)
             Next
-            AreaCalC = AreaCal / 2.0
+            AreaCalC = AreaSum / 2.0
         End If
     End Function
     'ポリゴンの平行線を作成する
