@@ -22,14 +22,14 @@ Partial Public Class LineWork
         Dim stRng(5) As Double
         Dim stRngTmp() As POINT
 
-        Dim stPoint As Double
-        Dim enPoint As Double
-        Dim endPoint As Double
-        Dim realPoint As Double
-        Dim nstPoint As Double
-        Dim nenPoint As Double
-        Dim nendPoint As Double
-        Dim nrealPoint As Double
+        Dim stX As Double
+        Dim stY As Double
+        Dim enX As Double
+        Dim enY As Double
+        Dim nstX As Double
+        Dim nstY As Double
+        Dim nenX As Double
+        Dim nenY As Double
         Dim k As Integer
         Dim nPtNum As Integer
         Dim RngCnt As Integer
@@ -46,46 +46,46 @@ Partial Public Class LineWork
         Dim RngCnt2 As Integer = 0
         For k = 0 To nPtNum
             If Not CPoint.Contains(k) Then
-                stPoint = stLine(k).StPoint.ptX '一致判定用
-                enPoint = stLine(k).StPoint.ptY
-                endPoint = stLine(k).EnPoint.ptX
-                realPoint = stLine(k).EnPoint.ptY
+                stX = stLine(k).StPoint.ptX '一致判定用
+                stY = stLine(k).StPoint.ptY
+                enX = stLine(k).EnPoint.ptX
+                enY = stLine(k).EnPoint.ptY
                 Dim PFlg As Integer = 0
                 ' Lines whose ends are within 0.01 of each other are dropped as points. If every
                 ' line is such a point, the result is a single (0, 0) entry.
-                If (Math.Abs(endPoint - stPoint) < 0.01) And _
-                    (Math.Abs(realPoint - enPoint) < 0.01) Then
+                If (Math.Abs(enX - stX) < 0.01) And _
+                    (Math.Abs(enY - stY) < 0.01) Then
                     '始点＝終点となっているものを地点として認識する
                     PFlg = 1
                 End If
                 For i = 0 To nPtNum
-                    nstPoint = stLine(i).StPoint.ptX '一致判定用
-                    nenPoint = stLine(i).StPoint.ptY
-                    nendPoint = stLine(i).EnPoint.ptX
-                    nrealPoint = stLine(i).EnPoint.ptY
+                    nstX = stLine(i).StPoint.ptX '一致判定用
+                    nstY = stLine(i).StPoint.ptY
+                    nenX = stLine(i).EnPoint.ptX
+                    nenY = stLine(i).EnPoint.ptY
                     ' Matches within 0.01, in the same or reverse direction, go into CPoint so
                     ' only the first copy is kept.
                     If k <> i Then
-                        If (Math.Abs(stPoint - nstPoint) < 0.01) _
-                            And (Math.Abs(enPoint - nenPoint) < 0.01) _
-                            And (Math.Abs(endPoint - nendPoint) < 0.01) _
-                            And (Math.Abs(realPoint - nrealPoint) < 0.01) Then
+                        If (Math.Abs(stX - nstX) < 0.01) _
+                            And (Math.Abs(stY - nstY) < 0.01) _
+                            And (Math.Abs(enX - nenX) < 0.01) _
+                            And (Math.Abs(enY - nenY) < 0.01) Then
                             '同じ座標上にあるもの
                             CPoint.Add(i)
-                        ElseIf (Math.Abs(stPoint - nendPoint) < 0.01) _
-                                And (Math.Abs(enPoint - nrealPoint) < 0.01) _
-                                And (Math.Abs(endPoint - nstPoint) < 0.01) _
-                                And (Math.Abs(realPoint - nenPoint) < 0.01) Then
+                        ElseIf (Math.Abs(stX - nenX) < 0.01) _
+                                And (Math.Abs(stY - nenY) < 0.01) _
+                                And (Math.Abs(enX - nstX) < 0.01) _
+                                And (Math.Abs(enY - nstY) < 0.01) Then
                             '逆方向に同じ座標になっているもの
                             CPoint.Add(i)
                         End If
                     End If
                 Next
                 If PFlg = 0 Then
-                    stTmpLine(RngCnt2).StPoint.ptX = stPoint
-                    stTmpLine(RngCnt2).StPoint.ptY = enPoint
-                    stTmpLine(RngCnt2).EnPoint.ptX = endPoint
-                    stTmpLine(RngCnt2).EnPoint.ptY = realPoint
+                    stTmpLine(RngCnt2).StPoint.ptX = stX
+                    stTmpLine(RngCnt2).StPoint.ptY = stY
+                    stTmpLine(RngCnt2).EnPoint.ptX = enX
+                    stTmpLine(RngCnt2).EnPoint.ptY = enY
                     RngCnt2 = RngCnt2 + 1
                 End If
 
@@ -114,30 +114,30 @@ Partial Public Class LineWork
                 Exit Do
             End If
             If RngCnt = 0 Then
-                stPoint = stPreLine.StPoint.ptX
-                enPoint = stPreLine.StPoint.ptY
-                nendPoint = stPreLine.EnPoint.ptX
-                nrealPoint = stPreLine.EnPoint.ptY
+                stX = stPreLine.StPoint.ptX
+                stY = stPreLine.StPoint.ptY
+                nenX = stPreLine.EnPoint.ptX
+                nenY = stPreLine.EnPoint.ptY
                 For k = 0 To nPtNum
-                    If (stPoint = stTmpLine(k).StPoint.ptX) _
-                        And (enPoint = stTmpLine(k).StPoint.ptY) _
-                        And (nendPoint = stTmpLine(k).EnPoint.ptX) _
-                        And (nrealPoint = stTmpLine(k).EnPoint.ptY) Then
+                    If (stX = stTmpLine(k).StPoint.ptX) _
+                        And (stY = stTmpLine(k).StPoint.ptY) _
+                        And (nenX = stTmpLine(k).EnPoint.ptX) _
+                        And (nenY = stTmpLine(k).EnPoint.ptY) Then
                         RngCnt2 = k
                     End If
                 Next
             ElseIf CHKFlg = 1 Then
                 ' Closing uses a 0.1 tolerance, looser than the 0.01 used for duplicates.
-                If (RngCnt <> 0) And (Math.Abs(stPoint - nstPoint) < 0.1) _
-                    And (Math.Abs(enPoint - nenPoint) < 0.1) Then
-                    stRngTmp(RngCnt).ptX = nstPoint
-                    stRngTmp(RngCnt).ptY = nenPoint
+                If (RngCnt <> 0) And (Math.Abs(stX - nstX) < 0.1) _
+                    And (Math.Abs(stY - nstY) < 0.1) Then
+                    stRngTmp(RngCnt).ptX = nstX
+                    stRngTmp(RngCnt).ptY = nstY
                     '循環するプレハブにて、それを指示できるように
                     FnshCnt = RngCnt
                     Exit Do
                 Else
-                    nendPoint = nstPoint
-                    nrealPoint = nenPoint
+                    nenX = nstX
+                    nenY = nstY
                 End If
 
             End If
@@ -147,60 +147,60 @@ Partial Public Class LineWork
                 If i = RngCnt2 Then
                     Continue For
                 End If
-                endPoint = stTmpLine(i).StPoint.ptX
-                realPoint = stTmpLine(i).StPoint.ptY
+                enX = stTmpLine(i).StPoint.ptX
+                enY = stTmpLine(i).StPoint.ptY
                 'マイナスの数字がいれば端点を検索
-                If (Math.Abs(nendPoint - endPoint) < 0.1) _
-                    And (Math.Abs(nrealPoint - realPoint) < 0.1) Then
+                If (Math.Abs(nenX - enX) < 0.1) _
+                    And (Math.Abs(nenY - enY) < 0.1) Then
                     If RngCnt = 0 Then
-                        stRngTmp(0).ptX = stPoint
-                        stRngTmp(0).ptY = enPoint
+                        stRngTmp(0).ptX = stX
+                        stRngTmp(0).ptY = stY
                         RngCnt = RngCnt + 1
                     End If
-                    stRngTmp(RngCnt).ptX = endPoint
-                    stRngTmp(RngCnt).ptY = realPoint
-                    nstPoint = stTmpLine(i).EnPoint.ptX
-                    nenPoint = stTmpLine(i).EnPoint.ptY
-                    endPoint = stTmpLine(i).StPoint.ptX
-                    realPoint = stTmpLine(i).StPoint.ptY
+                    stRngTmp(RngCnt).ptX = enX
+                    stRngTmp(RngCnt).ptY = enY
+                    nstX = stTmpLine(i).EnPoint.ptX
+                    nstY = stTmpLine(i).EnPoint.ptY
+                    enX = stTmpLine(i).StPoint.ptX
+                    enY = stTmpLine(i).StPoint.ptY
                     RngCnt = RngCnt + 1
                     CHKFlg = 1
                     RngCnt2 = i
                     Exit For
                 Else
-                    nstPoint = 0
-                    nenPoint = 0
-                    endPoint = stTmpLine(i).EnPoint.ptX
-                    realPoint = stTmpLine(i).EnPoint.ptY
+                    nstX = 0
+                    nstY = 0
+                    enX = stTmpLine(i).EnPoint.ptX
+                    enY = stTmpLine(i).EnPoint.ptY
                     '同じくマイナスの数字がいれば端点を検索
-                    If (Math.Abs(nendPoint - endPoint) < 0.1) _
-                        And (Math.Abs(nrealPoint - realPoint) < 0.1) Then
+                    If (Math.Abs(nenX - enX) < 0.1) _
+                        And (Math.Abs(nenY - enY) < 0.1) Then
                         If RngCnt = 0 Then
-                            stRngTmp(0).ptX = stPoint
-                            stRngTmp(0).ptY = enPoint
+                            stRngTmp(0).ptX = stX
+                            stRngTmp(0).ptY = stY
                             RngCnt = RngCnt + 1
                         End If
-                        stRngTmp(RngCnt).ptX = endPoint
-                        stRngTmp(RngCnt).ptY = realPoint
-                        nstPoint = stTmpLine(i).StPoint.ptX
-                        nenPoint = stTmpLine(i).StPoint.ptY
+                        stRngTmp(RngCnt).ptX = enX
+                        stRngTmp(RngCnt).ptY = enY
+                        nstX = stTmpLine(i).StPoint.ptX
+                        nstY = stTmpLine(i).StPoint.ptY
                         RngCnt = RngCnt + 1
                         CHKFlg = 1
                         RngCnt2 = i
                         Exit For
                     Else
-                        nstPoint = 0
-                        nenPoint = 0
+                        nstX = 0
+                        nstY = 0
                     End If
                 End If
             Next
-            ' A failed search leaves nstPoint and nenPoint at 0. A chain broken after its first
+            ' A failed search leaves nstX and nstY at 0. A chain broken after its first
             ' link has every stored point reset to (0, 0), and the loop then ends because CHKFlg
             ' is 0.
-            If (nstPoint = 0) And (nenPoint = 0) And (RngCnt = 0) Then
+            If (nstX = 0) And (nstY = 0) And (RngCnt = 0) Then
                 stRngTmp(0).ptX = 0
                 stRngTmp(0).ptY = 0
-            ElseIf (nstPoint = 0) And (nenPoint = 0) And (RngCnt > 0) Then
+            ElseIf (nstX = 0) And (nstY = 0) And (RngCnt > 0) Then
                 '視点が無いときは
                 For i = 0 To RngCnt - 1
                     stRngTmp(i).ptX = 0
