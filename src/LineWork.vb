@@ -239,8 +239,8 @@ Partial Public Class LineWork
                                     y4 = Hairetsu.stEnterLine(j).Line.EnPoint.ptY
                                     lt2 = Hairetsu.stEnterLine(j).lt
                                     lc2 = Hairetsu.stEnterLine(j).lc
-                                    ' curNo2 holds j's branch flag. The test at 218 needs it to be
-                                    ' 0 as well.
+                                    ' curNo2 holds j's branch flag. The merge test below needs it
+                                    ' to be 0 as well.
                                     curNo2 = CInt(Hairetsu.stEnterLine(j).YFlg)
                                 Else
                                     x3 = Hairetsu.stEnterLineCnct(j).Line.StPoint.ptX
@@ -566,12 +566,12 @@ Partial Public Class LineWork
             Next
         Next
 
-        ' Room for 101 nested-region records, indexed by irkNo. It is trimmed to the used count at
-        ' 1737.
+        ' Room for 101 nested-region records, indexed by irkNo. It is trimmed to the used count
+        ' at the end.
         ReDim Hairetsu.stIrekoRange(100)
 
         ' KabeYuka False skips wall pairing. Outlines are then traced straight from the raw
-        ' entered lines at 1124.
+        ' entered lines in the Else branch below.
         If KabeYuka = True Then
 
             ' Capacity for walls and side/edge lines grows with the square of the merged count.
@@ -593,7 +593,7 @@ Partial Public Class LineWork
 
             ' ratio sets how far an end edge's length may stray from the wall width. A looser
             ' angle tolerance gives a looser ratio. Example: CrtAng 4 gives 1.0, so with dst 100
-            ' an edge from 1 to 199 passes at 670; CrtAng 1.5 gives 0.3, so 71 to 129.
+            ' an edge from 1 to 199 passes; CrtAng 1.5 gives 0.3, so 71 to 129.
             If CrtAng > 5 Then
                 ratio = 1.5
             ElseIf CrtAng > 3 Then
@@ -1136,7 +1136,7 @@ Partial Public Class LineWork
 
                         ' The first iteration always runs because num = 0. After that the walk
                         ' goes on only while each step finds a continuation and the region cap is
-                        ' not reached. The passNo guard at 1007 ends walks that never close,
+                        ' not reached. The passNo guard below ends walks that never close,
                         ' including a start line with no neighbour at all, where num stays 0.
                         Do While (rgnCnt < Hairetsu.OptRgnNum And fndFlg = 1) Or num = 0
 
@@ -1226,7 +1226,7 @@ Partial Public Class LineWork
                                         Exit For
                                     Else
                                         ' (0,0) in x3/y3 means "no continuation found". The check
-                                        ' at 1106 relies on it, so a continuation point exactly at
+                                        ' after this loop relies on it, so a continuation point exactly at
                                         ' the origin reads as a dead end.
                                         x3 = 0.0#
                                         y3 = 0.0#
@@ -1289,7 +1289,7 @@ Partial Public Class LineWork
             MessageBox.Show("壁が特定できないため閉じた領域を解析します。", "注意")
             usedList.Clear()
             num = 0
-            ' The raw lines are deduplicated the same way as at 947. They are not merged, and
+            ' The raw lines are deduplicated the same way as the wall lines above. They are not merged, and
             ' type, colour and window flags are ignored.
             For i = 0 To lastNo
                 If usedList.Contains(i) = False Then
@@ -1345,7 +1345,7 @@ Partial Public Class LineWork
                 num = 0
                 If usedList.Contains(i) = False Then
 
-                    ' The same walk as at 1005, run over the raw lines with the wider PntDst.
+                    ' The same walk as for the wall lines, run over the raw lines with the wider PntDst.
                     Do While (rgnCnt < Hairetsu.OptRgnNum And fndFlg = 1) Or num = 0
 
                         If passNo = lastNo + 1 Then
@@ -1464,7 +1464,7 @@ Partial Public Class LineWork
 
 
         ' The region count is returned before the nesting stage, which may still change it to -1
-        ' at 1710.
+        ' when an inner region cannot be cut.
         iRgnNum = rgnCnt
 
         If Hairetsu.stPolylineRng IsNot Nothing Then
@@ -1548,7 +1548,7 @@ Partial Public Class LineWork
                 End If
             Next
 
-            ' rngMax becomes the number of kept rows minus one. At -1 the nesting stage at 1376 is
+            ' rngMax becomes the number of kept rows minus one. At -1 the nesting stage below is
             ' skipped and the two arrays get no rows.
             rngMax = num
             ReDim Hairetsu.stPolylineRngIrk(rngMax, Hairetsu.stPolylineRng.GetLength(1) - 1)
@@ -1805,8 +1805,8 @@ Partial Public Class LineWork
                                                             Next
                                                             If outFlg = 0 Then
                                                                 ' List.Remove drops only the first occurrence of m.
-                                                                ' The entry marked -1 below is skipped by the copy
-                                                                ' at 1640, because k starts at 0.
+                                                                ' The entry marked -1 below is skipped by the later
+                                                                ' copy, because k starts at 0.
                                                                 irkList.Remove(m)
                                                                 intAryIrkOt(q) = -1
                                                                 num = num - 1
