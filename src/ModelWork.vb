@@ -142,7 +142,7 @@ Module ModelWork
         Dim Jsave As Integer
         Dim TempFlg As Integer
         Dim InxulFlg As Integer
-        Dim PIHAN2 As Integer
+        Dim CutNGFlg As Integer
         Dim AryRndm() As Integer
         Dim stPolyLine() As Hairetsu.POINT
         Dim cdIJsave As New List(Of Integer)
@@ -169,7 +169,7 @@ Module ModelWork
 
         SaveLoop.Clear()
         SaveNum = 0
-        PIHAN2 = 0
+        CutNGFlg = 0
 
         For Loop01 = RndmNum To lpEnd
             If colX > -1 Then
@@ -177,30 +177,30 @@ Module ModelWork
                 If RndmFlg = 1 Then
                     K = 0
                     ' Random mode draws a fresh polygon order on every pass.
-                    For Each rsry In RndmAry(colX)
-                        AryRndm(K) = rsry
+                    For Each rndmIdx In RndmAry(colX)
+                        AryRndm(K) = rndmIdx
                         K += 1
                     Next
                 End If
             Else
                 ReDim AryRndm(0)
             End If
-            ' Only the first pass, or a pass following a failed cut (PIHAN2 = 1), does any work.
+            ' Only the first pass, or a pass following a failed cut (CutNGFlg = 1), does any work.
             ' Passes after a success fall straight through.
-            If Loop01 = RndmNum Or PIHAN2 = 1 Then
+            If Loop01 = RndmNum Or CutNGFlg = 1 Then
                 ' This stops the pass loop once colX polygons have been cut or more than colX
-                ' pieces are saved. PIHAN2 is left unchanged when the remainder's upper index
+                ' pieces are saved. CutNGFlg is left unchanged when the remainder's upper index
                 ' equals colX, and is set to 1 otherwise.
                 If colX <> 0 And (SaveLoop.Count >= colX Or SaveNum > colX) Then '頭点以外からスタートして全部回っている場合
                     If UBound(stIrekoRange(Num).stRange2) = colX Then      '後ろから3点目まで回っている場合
                         Exit For
                     Else
-                        PIHAN2 = 1
+                        CutNGFlg = 1
                         Exit For
                     End If
                 Else
                     ' Otherwise the failure flag is cleared, so this pass tries the cuts again.
-                    PIHAN2 = 0
+                    CutNGFlg = 0
                 End If
                 For I = 0 To colX
                     If RndmFlg = 0 Then
@@ -445,10 +445,10 @@ Module ModelWork
 
 
                         ' With NumX = 0 this leaves an empty array, and the cut fails through
-                        ' PIHAN2.
+                        ' CutNGFlg.
                         ReDim Preserve stCandiLine(NumX - 1)
                         If NumX = 0 Then    '接続可能な候補がない場合
-                            PIHAN2 = 1
+                            CutNGFlg = 1
                         End If
                         TempFlg = 0
                         For CndNum = 0 To NumX - 1
@@ -598,7 +598,7 @@ Module ModelWork
                             End If
                         Next
                         If TempFlg = 0 Then '必ず切断線が見つかるため必要ない。データの欠けの確認用として残す
-                            PIHAN2 = 1
+                            CutNGFlg = 1
                             Exit For
                         End If
 
@@ -676,10 +676,10 @@ Module ModelWork
             End If
         Next
 
-        ' A PIHAN2 still set after all passes means a polygon could not be cut. The dialog shows
+        ' A CutNGFlg still set after all passes means a polygon could not be cut. The dialog shows
         ' attempt ChrngCnt + 1. Either answer shrinks stRange2 to one element, so no partial
         ' remainder is kept.
-        If PIHAN2 = 1 Then
+        If CutNGFlg = 1 Then
             If MessageBox.Show("領域が複雑なためパラメーターを変えて再試行します。 " & CStr(ChrngCnt + 1) & "回目", "通知", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
                 LstFlg = 0 'リトライする
             Else
@@ -733,8 +733,8 @@ Module ModelWork
             If rowY > -1 Then
                 ReDim AryRndm(rowY)
                 K = 0
-                For Each rsry In RndmAry(rowY)        '乱数の生成
-                    AryRndm(K) = rsry
+                For Each rndmIdx In RndmAry(rowY)        '乱数の生成
+                    AryRndm(K) = rndmIdx
                     K += 1
                 Next
             End If
