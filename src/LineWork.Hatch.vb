@@ -19,7 +19,6 @@ Partial Public Class LineWork
                          ByVal stLine() As Line,
                          ByRef FnshCnt As Integer) _
                          As POINT()
-        Dim stRng(5) As Double
         Dim stRngTmp() As POINT
 
         Dim stX As Double
@@ -271,7 +270,6 @@ Partial Public Class LineWork
     Public Sub HatchMake(ByVal CHKFlg As Boolean)
         Dim k As Integer, T As Integer, vl As Integer
         Dim pt1X As Double, pt1Y As Double, pt2X As Double, pt2Y As Double
-        Dim pt3(1) As Double
         Dim rng As Single
         Dim MaxX As Double, MaxY As Double, MinX As Double, MinY As Double
         Dim LNCntFlg As Integer, CntI As Integer, LNmxCnt As Integer, SepCnt As Integer

@@ -8,8 +8,6 @@ Partial Public Class LineWork
     ''' </summary>
     Public Sub EachSepMake1(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
 
-        Dim Sx(1) As Double 'スタートポイント()
-
         Dim n As Integer
         Dim m As Integer
 
@@ -194,8 +192,6 @@ Partial Public Class LineWork
     ''' * RptNum + 2 rows.
     ''' </summary>
     Public Sub EachSepMake2(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
-
-        Dim Sx(1) As Double 'スタートポイント()
 
         Dim n As Integer
         Dim m As Integer
