@@ -1554,8 +1554,6 @@ Retry01:
         Dim DLinePnt() As Hairetsu.POINT
         Dim dtVal As Integer
         'オフセット法 閉区間は保たれる
-        Dim RdDg As Double = Math.Atan(1.0) * 4.0
-        ' RdDg is π (atan(1) = π/4). It is the angle threshold for choosing crossings below.
         LoopCnt = 0
 Retry01:
         CoutNum1 = 0
@@ -2052,7 +2050,7 @@ Retry01:
                                                 SegDst = DB + 10
                                             ElseIf Math.Abs(WX1(0) - nX2) < 0.00001 And Math.Abs(WX1(1) - nY2) < 0.00001 And Math.Abs(X1 - nX2) < 0.00001 And Math.Abs(Y1 - nY2) < 0.00001 Then
                                                 SegDst = CSng(Math.Sqrt((WX1(0) - nX1) ^ 2 + (WX1(1) - nY1) ^ 2) + 10)
-                                            ElseIf Math.Abs(WX1(0) - X1) < 0.00001 And Math.Abs(WX1(1) - Y1) < 0.00001 And MyCal.SegAngle(nX1, nY1, nX2, nY2, X1, Y1, X2, Y2) > RdDg Then
+                                            ElseIf Math.Abs(WX1(0) - X1) < 0.00001 And Math.Abs(WX1(1) - Y1) < 0.00001 And MyCal.SegAngle(nX1, nY1, nX2, nY2, X1, Y1, X2, Y2) > Math.PI Then
                                                 SegDst = DB + 10
                                             ElseIf Math.Abs(WX1(0) - X2) < 0.00001 And Math.Abs(WX1(1) - Y2) < 0.00001 Then
                                                 SegDst = DB + 10
