@@ -1244,8 +1244,6 @@ Partial Public Class LineWork
                             stKaikoENTKaidan(i, 0).EnPoint.ptX = x2
                             stKaikoENTKaidan(i, 0).EnPoint.ptY = y2
                             cnt = cnt + 1
-                            midX = (x1 + x2) / 2
-                            midY = (y1 + y2) / 2
                         Else
                             MessageBox.Show("階段の出入口は１カ所まで登録できます。", "通知")
                         End If

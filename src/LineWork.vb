@@ -248,7 +248,6 @@ Partial Public Class LineWork
                                     x4 = Hairetsu.stEnterLineCnct(j).Line.EnPoint.ptX
                                     y4 = Hairetsu.stEnterLineCnct(j).Line.EnPoint.ptY
                                     curNo2 = CInt(Hairetsu.stEnterLineCnct(j).YFlg)
-                                    madoFlg = Hairetsu.stEnterLineCnct(i).MadoFlag
                                 End If
 
                                 ' The Then branch is empty on purpose. A j with the same end
